@@ -595,7 +595,7 @@ Namespace DataBaseTool.BelvoRo.VB
 
             ' InStr is 1-based, so a NUL at position 4 keeps the first 3 characters: "abc"
             ' followed by NUL gives "abc".
-            iPos = InStr(1, sFileName, Chr$(0))
+            iPos = InStr(1, sFileName, Chr(0))
 
             If (iPos = 0) Then
 

@@ -103,7 +103,7 @@ Namespace DataBaseTool.BelvoRo.VB
                     Else
                         mData.AddData("(" & vItemName & " " & vOperator & " " & "'" & vStr & "'" & ")", "")
                     End If
-                ElseIf mRefSqlCreate.DataBaseType = SqlCreateClass.enumDatabaseType.OLE_DB Then
+                ElseIf mRefSqlCreate.DataBaseType = SqlCreateClass.enumDatabaseType.ACCESS Then
                     ' Values that are not dates, or that contain "#", become empty inside the #
                     ' delimiters.
                     If Not IsDate(vValue) OrElse vValue.IndexOf("#"c) >= 0 Then
@@ -141,7 +141,7 @@ Namespace DataBaseTool.BelvoRo.VB
             '取得した小ブロック群を順番にWhere句にする
             '最後に優先演算子とWhere句をセットする。
             For Each vIdentifer In mData.Key
-                If mData.DataType(vIdentifer) = DataClass.eDataType.Data Then
+                If mData.DataType(vIdentifer) = DataClass.eDataType.StringData Then
                     vTempData.AddData(mData.DataValue(vIdentifer), "")
                 ElseIf mData.DataType(vIdentifer) = DataClass.eDataType.Reference Then
                     vTempData.AddData(mData.DataReference(vIdentifer).CreateWhere(), "")

@@ -39,6 +39,30 @@ Public Class StringTokenizerOfeDocArrangementClass
 
     End Enum
 
+    ''' <summary>
+    ''' The parser's names for the TokenDef values that it matches.
+    ''' </summary>
+    Public Enum _TokenDef
+        eBEGIN_MACRO = TokenDef.eMOPEN
+        eBEGIN_INDEX = TokenDef.eBOPEN
+        eL_IDX = TokenDef.eLOOPINDEX
+        eIF = TokenDef.eIF
+        eLOOP = TokenDef.eLOOP
+        eMACRO = TokenDef.eMACRO
+        eLPAREN = TokenDef.eSOPEN
+        eRPAREN = TokenDef.eMCLOSE
+        eEND_INDEX = TokenDef.eKCLOSE
+        eYENCOMMA = TokenDef.eCOMMA
+        eGT = TokenDef.eGT
+        eLT = TokenDef.eLT
+        eGE = TokenDef.eGE
+        eLE = TokenDef.eLE
+        eEQUAL = TokenDef.eEQ
+        eNOT_EQUAL = TokenDef.eNE
+        eSEMICOLON = TokenDef.eEOF
+        eCOLON = TokenDef.eSIGN
+    End Enum
+
     Public Class Token
         Public def As TokenDef      '定義
         Public [str] As String = ""     '文字列
