@@ -162,7 +162,7 @@ Public Class BaseMacroClass
         If Not IsNumeric(vArray(1).ToString) Then
             Throw New Exception("文法エラー LEFTBマクロの2番目の引数は数字を指定してください。")
         End If
-        Dim vRtn As String = Left(vArray(0).ToString, vArray(1))
+        Dim vRtn As String = MidB(New ArrayList From {vArray(0), "1", vArray(1)})
         Return vRtn
     End Function
     ''' <summary>
