@@ -346,7 +346,7 @@ Module Module1
         Dim vObject As New List(Of String)
         For Index As Integer = 0 To vReader.SQLiteDataReader.VisibleFieldCount - 1
             ' Each column value is converted to String for the record.
-            vObject.Add(vReader.SQLiteDataReader.GetValue(Index))
+            vObject.Add(vReader.SQLiteDataReader.GetValue(Index).ToString)
         Next
 
         mDataManager.AddObjectByName("table", vObject.ToArray, AppDataManagerClass.enumObjectTypeByName.Record)

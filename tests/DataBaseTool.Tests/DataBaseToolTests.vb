@@ -71,6 +71,9 @@ Public Class DataBaseToolTests
         Assert.Equal("1,りんご,120" & vbLf & "2,""pen, blue"",80" & vbLf, mOutput)
         Assert.Equal(0, Run("select.sql", "-Dtest.db", "-T"))
         Assert.Equal("1" & vbTab & "りんご" & vbTab & "120" & vbLf & "2" & vbTab & "pen, blue" & vbTab & "80" & vbLf, mOutput)
+        Write("null.sql", "select null, 1")
+        Assert.Equal(0, Run("null.sql", "-Dtest.db"))
+        Assert.Equal(",1" & vbLf, mOutput)
     End Sub
 
     <Fact>
