@@ -5,6 +5,7 @@ using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using DatabaseTool;
+using Microsoft.SqlServer.Management.Smo;
 using Microsoft.Win32;
 using Xunit;
 
@@ -194,6 +195,14 @@ namespace DatabaseWindow.Tests
             Scalar(Database, "insert into Orders (Id, CustomerId, Amount) values (7, 1, 300)");
             Assert.Equal("Backup created!", Click(backupForm, "cmdBackup"));
             Assert.Equal("300", Scalar(backup, "select Amount from Orders where Id = 7").ToString());
+
+            Server smo = new Server(server);
+            smo.ConnectionContext.Login = "sa";
+            smo.ConnectionContext.Password = "<sa-password>";
+            smo.ConnectionContext.Connect();
+            smo.Databases["SSTDB2"].Drop();
+            smo.ConnectionContext.Disconnect();
+            Assert.Equal("Database 'SSTDB2' does not exist. Make sure that the name is entered correctly.", Click(backupForm, "cmdBackup"));
         }
 
         [Fact]
