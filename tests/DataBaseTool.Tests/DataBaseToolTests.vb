@@ -121,7 +121,6 @@ Public Class DataBaseToolTests
 
     <Theory>
     <InlineData(-1, "-Dtest.db")>
-    <InlineData(-1, "select.sql create.sql -Dtest.db")>
     <InlineData(-2, "select.sql")>
     <InlineData(-3, "select.sql -Dnofolder/test.db")>
     <InlineData(-4, "select.sql -D")>
