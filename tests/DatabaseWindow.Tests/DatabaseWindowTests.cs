@@ -173,11 +173,15 @@ namespace DatabaseWindow.Tests
         public void Update_adds_what_is_missing_and_recreates_the_views()
         {
             Create();
-            Scalar(Database, "alter table Customer drop column Email; drop view CustomerOrders; drop table Orders");
+            Scalar(Database, "alter table Customer drop column Email");
             Assert.Equal("Database upgraded succesfully!", Click(form, "DB_Update"));
-            Assert.Contains("Create table Orders|DONE", Log());
+            Assert.Contains("Drop view CustomerOrders|DONE", Log());
             Assert.Contains("Create view CustomerNames|YES", Log());
             Assert.Equal("Database-check complete, all table-definitions up to date!", Click(form, "Check_DB"));
+
+            Scalar(Database, "drop table Orders");
+            Assert.Equal("Database upgraded succesfully!", Click(form, "DB_Update"));
+            Assert.Contains("Create table Orders|DONE", Log());
         }
 
         [Fact]
