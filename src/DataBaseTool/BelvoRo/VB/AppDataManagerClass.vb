@@ -1,5 +1,3 @@
-Imports System.Data.SQLite
-
 Namespace DataBaseTool.BelvoRo.VB
 ''' <summary>
 ''' Holds the objects the macros read by name, and gives their current fields.
@@ -15,7 +13,8 @@ Public Class AppDataManagerClass
     Private mType As New Dictionary(Of String, enumObjectTypeByName)
 
     ''' <summary>
-    ''' 同じ名前で登録した場合は後から登録したものに置き換わる。
+    ''' 同じ名前で登録した場合は後から登録したものに置き換わる。Module1は"table"にReaderを登録した直後に
+    ''' その行の値(Record)で置き換えるので、マクロが読むのはRecordになる。
     ''' </summary>
     Public Sub AddObjectByName(ByVal vName As String, ByVal vObject As Object, ByVal vType As enumObjectTypeByName)
         mObject(vName) = vObject
@@ -29,19 +28,10 @@ Public Class AppDataManagerClass
         If Not mObject.ContainsKey(vName) Then
             Throw New Exception("マクロ実行エラー " & vName & "は登録されていません。")
         End If
-        Select Case mType(vName)
-            Case enumObjectTypeByName.Svreader
-                Return CType(mObject(vName), SvReader).Record
-            Case enumObjectTypeByName.SQLiteDataReader
-                Dim vReader As SQLiteDataReader = mObject(vName)
-                Dim vFields(vReader.VisibleFieldCount - 1) As String
-                For Index As Integer = 0 To vFields.Length - 1
-                    vFields(Index) = vReader.GetValue(Index).ToString
-                Next
-                Return vFields
-            Case Else
-                Return mObject(vName)
-        End Select
+        If mType(vName) = enumObjectTypeByName.Svreader Then
+            Return CType(mObject(vName), SvReader).Record
+        End If
+        Return mObject(vName)
     End Function
 End Class
 End Namespace
