@@ -187,13 +187,14 @@ namespace Microsoft.SqlServer.Management.Smo
         // their names, so that a name not in the current database is found in another.
         private void Run(string batch)
         {
-            Database database = server.Databases[current];
+            NamedCollection<Database> databases = server.Databases;
+            Database database = databases[current];
             using (SQLiteConnection connection = Sql.Open(database == null ? server.MasterFile : database.File))
             {
                 if (database != null)
                     Sql.Run(connection, "attach database @p0 as master", server.MasterFile.Replace('\\', '/'));
-                foreach (Database other in server.Databases.Where(d => d.Name != database?.Name))
-                    Sql.Run(connection, "attach database @p0 as [" + other.Name.Replace("]", "]]") + "]", other.File.Replace('\\', '/'));
+                foreach (Database other in databases.Where(d => d != database))
+                    Sql.Run(connection, "attach database @p0 as [" + other.Name.Replace("]", "]]") + "]", other.File);
                 Sql.Run(connection, batch);
             }
         }
