@@ -255,9 +255,7 @@ Module Module1
             ' record.
             mDataManager.AddObjectByName("in", vCsv, AppDataManagerClass.enumObjectTypeByName.Svreader)
             If mCommand.Switch.Exists("O") Then
-                ' Append mode is never used here, so -A has no effect in CSV mode and the file is
-                ' overwritten.
-                mOut = New FileStreamClass(mCommand.SwitchArgument.DataValue("O"), False, Nothing, "")
+                mOut = New FileStreamClass(mCommand.SwitchArgument.DataValue("O"), mCommand.Switch.Exists("A"), Nothing, "")
             End If
             If mCommand.Switch.Exists("E") Then
                 ' With -E, all rows run in one transaction. A failing row rolls back every earlier

@@ -94,6 +94,10 @@ Public Class DataBaseToolTests
         Assert.Equal("りんご" & vbLf & "りんご" & vbLf, Read("out.csv"))
         Run("one.sql", "-Dtest.db", "-Oout.csv")
         Assert.Equal("りんご" & vbLf, Read("out.csv"))
+        Write("in.txt", "select name from item where id = {%GET_FIELD_VALUES_IN_CSV(in,1)}")
+        Write("in.csv", "2" & vbCrLf)
+        Assert.Equal(0, Run("in.csv", "-Dtest.db", "-Iin.txt", "-Oout.csv", "-A"))
+        Assert.Equal("りんご" & vbLf & """pen, blue""" & vbLf, Read("out.csv"))
     End Sub
 
     <Fact>
