@@ -30,13 +30,14 @@ Public Class RuleTests
     <InlineData("{%IF(abc!=abd,yes,no)}", "yes")>
     <InlineData("{%IF(1=2,{%LEFT(a)}[L_IDX(z)],ok)}", "ok")>
     <InlineData("{%LOOP:i:2({%LOOP:j:2([L_IDX(i)][L_IDX(j)] )})}", "11 12 21 22 ")>
-    <InlineData("{%LOOP:i:0()}", "")>
+    <InlineData("{%LOOP:i:0(x[L_IDX(i)])}y", "y")>
     <InlineData("[x] {%X(1)} {%LEN(a(b)}", "[x] {%X(1)} 3")>
     <InlineData("{%GET_FIELD_VALUES_IN_CSV(table,1-)}", "1,""a""""b"",""x,y""")>
     <InlineData("{%GET_FIELD_VALUES_IN_TSV(table,3,1)}", "x,y" & vbTab & "1")>
     <InlineData("{%LENB(aあ)}{%MIDB(あいう,2,4)}{%RIGHTB(aあい,3)}", "3いうい")>
     <InlineData("{%REGEX_REPLACE(a1b22,\d+,#)}{%REGEX_CAPTURE(x(\d+),ax42)}", "a#b#42")>
     <InlineData("{%FORMAT(7,000)}{%STRING(ab,2)}{%MID(abcde,4,5)}{%RIGHT(abc,2)}", "007ababdebc")>
+    <InlineData("{%FORMAT(2019/05/01,gggee)}{%FORMAT(2019/04/30,gge)}", "令和01平31")>
     Public Sub Templates_expand(vText As String, vExpected As String)
         Assert.Equal(vExpected, Expand(vText))
     End Sub

@@ -339,6 +339,7 @@ Public Class BaseMacroClass
             ' Era start dates as yyyymmdd, newest first. The loop takes the first start that is
             ' not after the date, and the final 0 catches any earlier date.
             Dim eraDef() As Integer = {
+                20190501,   '令和
                 19890108,   '平成
                 19261226,   '昭和
                 19120731,   '大正
@@ -355,11 +356,11 @@ Public Class BaseMacroClass
             ' Year within the era. For a date in 1990 under the 19890108 start: 1990 - 1989 + 1 =
             ' 2.
             Dim eraYear As Integer = CInt(d.Year - Math.Floor(eraDef(index) / 10000) + 1)
-            Dim eraName() As String = {"平成", "昭和", "大正", "明治", "?"}
-            Dim eraNameShort() As String = {"平", "昭", "大", "明", "?"}
+            Dim eraName() As String = {"令和", "平成", "昭和", "大正", "明治", "?"}
+            Dim eraNameShort() As String = {"令", "平", "昭", "大", "明", "?"}
             ' H and M are escaped because d.ToString would otherwise read them as the hour and
             ' month specifiers.
-            Dim eraNameOnly() As String = {"\H", "S", "T", "\M", "?"}
+            Dim eraNameOnly() As String = {"R", "\H", "S", "T", "\M", "?"}
             FormatDateTime = FormatDateTime.Replace("ggg", eraName(index))
             FormatDateTime = FormatDateTime.Replace("gg", eraNameShort(index))
             FormatDateTime = FormatDateTime.Replace("g", eraNameOnly(index))
@@ -400,7 +401,7 @@ Public Class BaseMacroClass
 
         ' Repeats the whole word, so ("ab", 3) gives "ababab". A single character uses the New
         ' String path.
-        If vWord.Length > 1 Then
+        If vWord.Length <> 1 Then
             Dim sb As New System.Text.StringBuilder
             For i = 1 To vLen
                 sb.Append(vWord)

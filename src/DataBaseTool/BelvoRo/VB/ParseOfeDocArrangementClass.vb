@@ -314,8 +314,8 @@ Namespace DataBaseTool.BelvoRo.VB
                         Dim vToken As StringTokenizerOfeDocArrangementClass.Token = mToken
 
                         ' CInt rounds half to even, so a count of "2.5" runs 2 passes. With a
-                        ' count below 1 the body is never parsed, so the next token must already
-                        ' be ")".
+                        ' count below 1 no pass runs, and the body is parsed once as a skipped
+                        ' branch below.
                         While vN <= CInt(vCount)
                             mStringTokenizer.TokenIndex = vIndex
                             mStringTokenizer.Index = vCol
@@ -332,6 +332,12 @@ Namespace DataBaseTool.BelvoRo.VB
                             mLoopCount(vIndentifer) = CStr(vN)
                         End While
                         mLoopCount.Remove(vIndentifer)
+                        If vN = 1 Then
+                            mIfFalse.Push("")
+                            .SetStatus("EndArg")
+                            .Statlist("")
+                            mIfFalse.Pop()
+                        End If
                     Else
                         ' In a skipped branch the body is parsed once only to move past it, and
                         ' its output is discarded by the caller.

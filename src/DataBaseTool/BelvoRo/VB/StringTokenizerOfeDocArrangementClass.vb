@@ -447,7 +447,10 @@ Public Class StringTokenizerOfeDocArrangementClass
                                     Case vbNullChar
                                         vT.def = TokenDef.eEOF
                                         Return vT
-
+                                    Case Else
+                                        ' Any other character, such as a control character, is kept as a sign.
+                                        vT.str &= mChar
+                                        vT.def = TokenDef.eSIGN
                                 End Select
 
                             End If
