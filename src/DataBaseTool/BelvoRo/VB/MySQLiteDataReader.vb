@@ -23,7 +23,7 @@ Public Class MySQLiteDataReader
     ''' <returns>データ</returns>
     Public Function GetItem(ByVal vName As String) As String
         With mReader
-            Return .GetString(.GetOrdinal(vName))
+            Return .GetValue(.GetOrdinal(vName)).ToString
         End With
     End Function
 

@@ -168,7 +168,7 @@ Public Class SQLiteClass
         lvSQL = SQL2.CreateSelect
 
 
-        Dim Reader = New SQLiteCommand(lvSQL, mConnect).ExecuteReader()
+        Using Cmd As New SQLiteCommand(lvSQL, mConnect), Reader As SQLiteDataReader = Cmd.ExecuteReader()
         While (Reader.Read())
             If Reader.GetInt16(0) = 0 Then
                 ExistsAny = False
@@ -176,7 +176,7 @@ Public Class SQLiteClass
                 ExistsAny = True
             End If
         End While
-        Reader = Nothing
+        End Using
 
     End Function
 
@@ -195,12 +195,12 @@ Public Class SQLiteClass
         obj.Where = vWhere
         lvSQL = obj.CreateSelect
 
-        Dim Reader = New SQLiteCommand(lvSQL, mConnect).ExecuteReader()
+        Using Cmd As New SQLiteCommand(lvSQL, mConnect), Reader As SQLiteDataReader = Cmd.ExecuteReader()
         While (Reader.Read())
             GetRecordCount = Reader.GetInt32(0)
             Exit Function
         End While
-        Reader = Nothing
+        End Using
         GetRecordCount = 0
     End Function
     ''' <summary>

@@ -97,9 +97,9 @@ Namespace DataBaseTool.BelvoRo.VB
                 'SQL Serverか判定
                 If mRefSqlCreate.DataBaseType = SqlCreateClass.enumDatabaseType.SQL_SERVER Then
                     'DateTime型でNullを許容している場合
-                    If vType = SqlCreateClass.enumDataType.T_DATE And vStr.Length = 0 Then
-                        ' An empty date produces "= null" whatever operator was passed.
-                        mData.AddData("(" & vItemName & " = null" & " )", "")
+                    If vType = SqlCreateClass.enumDataType.T_DATE And Len(vStr) = 0 Then
+                        ' An empty date produces "is null" whatever operator was passed.
+                        mData.AddData("(" & vItemName & " is null" & " )", "")
                     Else
                         mData.AddData("(" & vItemName & " " & vOperator & " " & "'" & vStr & "'" & ")", "")
                     End If

@@ -176,7 +176,11 @@ Public Class SqlCreateClass
                 lvValue = Replace(vValue, "'", "''")
                 AddCollection(mValue, "'" & lvValue & "'", vName)
             Case enumDataType.T_NUMERIC
-                AddCollection(mValue, vValue, vName)
+                ' As in SqlBlockClass.AddOperator, a value that is not numeric becomes empty.
+                If Not IsNumeric(vValue) Then
+                    lvValue = ""
+                End If
+                AddCollection(mValue, lvValue, vName)
             Case enumDataType.T_DATE
                 If vValue.Length() = 0 Then
                     AddCollection(mValue, "null", vName)
