@@ -995,6 +995,10 @@ Public Class DataClass
             Else
                 IndexNo = vIndex - 1
             End If
+            ' A position outside the list leaves the key where it is.
+            If IndexNo < 0 OrElse IndexNo >= mKey.Count Then
+                Return
+            End If
             mKey.Remove(vKey)
             mKey.Insert(IndexNo, vKey)
         Catch ex As Exception
@@ -1017,6 +1021,9 @@ Public Class DataClass
                     IndexNo = vIndex - 2
                 Else
                     IndexNo = vIndex - 1
+                End If
+                If IndexNo < 0 OrElse IndexNo >= mKey.Count Then
+                    Return Nothing
                 End If
                 mKey.Remove(vKey)
                 mKey.Insert(IndexNo, vKey)

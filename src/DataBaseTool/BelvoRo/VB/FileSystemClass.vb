@@ -161,6 +161,7 @@ Namespace DataBaseTool.BelvoRo.VB
             h = FindFirstFile(p, f)
             ' If the folder cannot be opened, no event is raised and FindClose is not called.
             If h <> INVALID_HANDLE_VALUE Then
+                Try
                 Do
                     '以下順序重要
                     '属性の取得
@@ -232,7 +233,9 @@ Namespace DataBaseTool.BelvoRo.VB
                         Next
                     End If
                 Loop While FindNextFile(h, f)
+                Finally
                 FindClose(h)
+                End Try
             End If
         End Sub
 
