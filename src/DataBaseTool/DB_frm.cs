@@ -147,6 +147,7 @@ namespace DatabaseTool
                 else
                 {
                     AddLog("Databse already exists.");
+                    server.ConnectionContext.Disconnect();
                     return;
                 }
 
@@ -176,6 +177,7 @@ namespace DatabaseTool
                     AddLog("Create table " + SQLTables[i].Substring(4, SQLTables[i].Length-8));
                     StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\" + SQLTables[i]);
                     data = sr.ReadToEnd();
+                    sr.Close();
                     // The script runs only when the table is missing. Running Create a second time
                     // therefore does not fail on tables that already exist.
                     if (!server.Databases[dbSSTDB].Tables.Contains(SQLTables[i].Substring(4, SQLTables[i].Length - 8)))
@@ -211,6 +213,7 @@ namespace DatabaseTool
                     AddLog("Create view " + SQLTables[i].Substring(startonVIW, SQLTables[i].Length - 4 - startonVIW));
                     StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\" + SQLTables[i]);
                     data = sr.ReadToEnd();
+                    sr.Close();
 
                     if (!server.Databases[dbSSTDB].Views.Contains(SQLTables[i].Substring(startonVIW, SQLTables[i].Length - 4 - startonVIW)))
                     {
@@ -237,7 +240,8 @@ namespace DatabaseTool
                     AddLog("Create procedure " + SQLTables[i].Substring(4, SQLTables[i].Length-8));
                     StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\" + SQLTables[i]);
                     data = sr.ReadToEnd();
-                    if (!server.Databases[dbSSTDB].Tables.Contains(SQLTables[i].Substring(4, SQLTables[i].Length - 8)))
+                    sr.Close();
+                    if (!server.Databases[dbSSTDB].StoredProcedures.Contains(SQLTables[i].Substring(4, SQLTables[i].Length - 8)))
                     {
                         server.ConnectionContext.ExecuteNonQuery(data);
                         data = null;
@@ -249,7 +253,7 @@ namespace DatabaseTool
                 // Each line of the values file is sent as its own statement. A statement must
                 // therefore fit on one line. Execution stops at the end of the file, and a failing
                 // line aborts the rest into the catch block.
-                StreamReader srd = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\dbo.dbvalues.val");
+                using (StreamReader srd = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\dbo.dbvalues.val"))
                 while (true)
                 {
                     string line = srd.ReadLine();
@@ -467,6 +471,7 @@ namespace DatabaseTool
                                     NotUpToDate = true;
                                 }
                             }
+                            sr.Close();
                             if (ready == true)
                                 AddLog("OK");
                         }
@@ -539,6 +544,7 @@ namespace DatabaseTool
     						// them and add definitions.
     						StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\" + SQLTables[i]);
     						data = sr.ReadToEnd();
+    						sr.Close();
     						if (!server.Databases["SSTDB2"].Tables.Contains(SQLTables[i].Substring(4, SQLTables[i].Length - 8)))
     						{
     								AddLog("Create table " + SQLTables[i].Substring(4, SQLTables[i].Length - 8));
@@ -558,7 +564,7 @@ namespace DatabaseTool
 
     								if (server.Databases["SSTDB2"].Tables.Contains(SQLTables[i].Substring(4, SQLTables[i].Length - 8)))
     								{
-    										StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\dbo." + SQLTables[i].Substring(4, SQLTables[i].Length - 8) + ".Def");
+    										using (StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\dbo." + SQLTables[i].Substring(4, SQLTables[i].Length - 8) + ".Def"))
     										while (true)
     										{
     												string line = sr.ReadLine();
@@ -628,6 +634,8 @@ namespace DatabaseTool
     						}
     						AddLog("DONE");
     				}
+    				// The drop pass used SQL, so the views read before it are read again.
+    				server.Databases["SSTDB2"].Views.Refresh();
     				// Views are created in file-list order. The numeric prefix in the file name is
     				// the only thing that sets that order.
     				for (int i = 0; i < SQLTables.Count; i++)
@@ -640,6 +648,7 @@ namespace DatabaseTool
     						AddLog("Create view " + SQLTables[i].Substring(startonVIW, SQLTables[i].Length - 4 - startonVIW));
     						StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\" + SQLTables[i]);
     						data = sr.ReadToEnd();
+    						sr.Close();
 
     						// A view is created only if it is absent. After the drop pass above,
     						// that holds for every listed view.
@@ -650,6 +659,7 @@ namespace DatabaseTool
     						}
     						AddLog("YES");
     				}
+    				server.ConnectionContext.Disconnect();
     				// The success box appears only if no step threw. Any exception goes to the
     				// catch block before reaching it.
     				MessageBox.Show("Database upgraded succesfully!");

@@ -23,6 +23,15 @@ namespace Microsoft.SqlServer.Management.Smo
 
     public class NamedCollection<T> : List<T> where T : NamedObject
     {
+        internal Func<List<T>> Load;
+
+        // Reads the names again, as SMO's Refresh does.
+        public void Refresh()
+        {
+            Clear();
+            AddRange(Load());
+        }
+
         public bool Contains(string name)
         {
             return this[name] != null;
@@ -93,6 +102,7 @@ namespace Microsoft.SqlServer.Management.Smo
 
         public string Name { get; private set; }
         public ServerConnection ConnectionContext { get; private set; }
+        internal readonly Dictionary<string, NamedCollection<NamedObject>> Views = new Dictionary<string, NamedCollection<NamedObject>>(StringComparer.OrdinalIgnoreCase);
         internal string MasterFile { get { return Path.Combine(Name, "master.db"); } }
 
         public NamedCollection<Login> Logins
@@ -139,7 +149,7 @@ namespace Microsoft.SqlServer.Management.Smo
             Master = Sql.Open(server.MasterFile);
             Sql.Run(Master, "create table if not exists logins (name text primary key collate nocase, password text);" +
                 "create table if not exists databases (name text primary key collate nocase, file text, log text, owner text, recovery text);" +
-                "create table if not exists procedures (db text, text text)");
+                "create table if not exists procedures (db text, name text, text text)");
             // A new server: the first sa connection gives sa its password, as an install does.
             if (Login == "sa" && Sql.Rows(Master, "select name from logins").Count == 0)
                 Sql.Run(Master, "insert into logins (name, password) values (@p0, @p1)", Login, Password);
@@ -165,6 +175,7 @@ namespace Microsoft.SqlServer.Management.Smo
             {
                 Match use = Regex.Match(batch, @"^\s*USE\s+\[?(\w+)\]?\s*$", RegexOptions.IgnoreCase);
                 Match recovery = Regex.Match(batch, @"^\s*ALTER\s+DATABASE\s+\[?(\w+)\]?\s+SET\s+RECOVERY\s+(\w+)\s*$", RegexOptions.IgnoreCase);
+                Match procedure = Regex.Match(batch, @"^\s*CREATE\s+PROC\w*\s+\[?(\w+)", RegexOptions.IgnoreCase);
                 if (batch.Trim() == "")
                     continue;
                 if (use.Success)
@@ -175,8 +186,8 @@ namespace Microsoft.SqlServer.Management.Smo
                 }
                 else if (recovery.Success)
                     Sql.Run(Master, "update databases set recovery = @p1 where name = @p0", recovery.Groups[1].Value, recovery.Groups[2].Value);
-                else if (Regex.IsMatch(batch, @"^\s*CREATE\s+PROC", RegexOptions.IgnoreCase))
-                    Sql.Run(Master, "insert into procedures (db, text) values (@p0, @p1)", current, batch.Trim());
+                else if (procedure.Success)
+                    Sql.Run(Master, "insert into procedures (db, name, text) values (@p0, @p1, @p2)", current, procedure.Groups[1].Value, batch.Trim());
                 else
                     Run(batch);
             }
@@ -254,9 +265,25 @@ namespace Microsoft.SqlServer.Management.Smo
             }
         }
 
+        // Read once for each server object and kept until Refresh, as SMO keeps them, so a view
+        // that SQL drops is still listed.
         public NamedCollection<NamedObject> Views
         {
-            get { return Sql.Names<NamedObject>(File, "select name from sqlite_master where type = 'view'"); }
+            get
+            {
+                NamedCollection<NamedObject> views;
+                if (!server.Views.TryGetValue(Name, out views))
+                {
+                    views = server.Views[Name] = new NamedCollection<NamedObject> { Load = () => Sql.Names<NamedObject>(File, "select name from sqlite_master where type = 'view'") };
+                    views.Refresh();
+                }
+                return views;
+            }
+        }
+
+        public NamedCollection<NamedObject> StoredProcedures
+        {
+            get { return Sql.Names<NamedObject>(server.MasterFile, "select name from procedures where db = @p0 collate nocase", Name); }
         }
 
         // The database is a SQLite file at its primary data file's path.

@@ -177,6 +177,7 @@ namespace DatabaseWindow.Tests
             Assert.Equal("Database upgraded succesfully!", Click(form, "DB_Update"));
             Assert.Contains("Drop view CustomerOrders|DONE", Log());
             Assert.Contains("Create view CustomerNames|YES", Log());
+            Assert.Equal("Default customer", Scalar(Database, "select Name from CustomerNames"));
             Assert.Equal("Database-check complete, all table-definitions up to date!", Click(form, "Check_DB"));
 
             Scalar(Database, "drop table Orders");
