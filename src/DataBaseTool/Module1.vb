@@ -143,10 +143,10 @@ Module Module1
                     Case "S"
                         With mCommand.SwitchArgument
                             If .Exists(vKey) Then
-                                Dim transfer As Integer
+                                Dim vStartRow As Integer
                                 ' Only checks that the value parses. The value itself is converted
                                 ' again when SqlExec reads it.
-                                If Not Integer.TryParse(.DataValue(vKey), transfer) Then
+                                If Not Integer.TryParse(.DataValue(vKey), vStartRow) Then
                                     OutputMessage("Sスイッチ引数は整数を指定してください。")
                                     mRetrunValue = -8
                                     Return mRetrunValue
@@ -230,8 +230,8 @@ Module Module1
 
         Dim vIn As New FileStreamClass()
         Dim vRowCounter As Long = 1
-        ' The string is converted to Integer. Row numbers are 1-based.
-        Dim vStartRow As Integer = "1"
+        ' Row numbers are 1-based.
+        Dim vStartRow As Integer = 1
         Dim vSql As String = ""
 
         '字句解析、構文解析及び、予約語マクロクラスの初期化
@@ -271,7 +271,7 @@ Module Module1
             '入力データの行数だけ繰り返す
             While vCsv.Peek > -1
                 '次行を読み込み
-                Dim len As Integer = vCsv.ReadLineSv.Length
+                vCsv.ReadLineSv()
                 Try
                     ' The counter counts every record read, including skipped ones. So the
                     ' reported row is the record's position in the file.
@@ -336,8 +336,6 @@ Module Module1
     ''' Runs for each eRead event raised during Read, and writes one output line per call.
     ''' </summary>
     Private Sub mSQLite_eRead(ByRef vReader As MySQLiteDataReader) Handles mSQLite.eRead
-        Dim vRecord As New Text.StringBuilder
-
         ' The reader is registered as "table" before the record values are.
         mDataManager.AddObjectByName("table", vReader.SQLiteDataReader, AppDataManagerClass.enumObjectTypeByName.SQLiteDataReader)
 
