@@ -162,8 +162,7 @@ Public Class BaseMacroClass
         If Not IsNumeric(vArray(1).ToString) Then
             Throw New Exception("文法エラー LEFTBマクロの2番目の引数は数字を指定してください。")
         End If
-        Dim vRtn As String = MidB(New ArrayList From {vArray(0), "1", vArray(1)})
-        Return vRtn
+        Return MidB(New ArrayList From {vArray(0), "1", vArray(1)})
     End Function
     ''' <summary>
     ''' The start position (1-based) and the length are both in Shift-JIS bytes, but the result

@@ -85,10 +85,7 @@ Namespace DataBaseTool.BelvoRo.VB
         ''' 再帰下降構文解析
         ''' </summary>
         Private Function Program() As String
-            Dim vRet As String
-
-            vRet = Statlist("")
-            Return vRet
+            Return Statlist("")
         End Function
 
         ''' <summary>

@@ -28,8 +28,7 @@ Namespace DataBaseTool.BelvoRo.VB
         ''' </summary>
         Public Property LogicalOperator As String
             Get
-                Dim vRet As String = mLogicalOperator
-                Return vRet
+                Return mLogicalOperator
             End Get
             Set(value As String)
                 mLogicalOperator = value
@@ -41,8 +40,7 @@ Namespace DataBaseTool.BelvoRo.VB
         ''' </summary>
         Public Property BlockName As String
             Get
-                Dim vRet As String = mBlockName
-                Return vRet
+                Return mBlockName
             End Get
             Set(value As String)
                 mBlockName = value
@@ -54,8 +52,7 @@ Namespace DataBaseTool.BelvoRo.VB
         ''' </summary>
         Public Property OptionValue As String
             Get
-                Dim vRet As String = mOptionValue
-                Return vRet
+                Return mOptionValue
             End Get
             Set(value As String)
                 mOptionValue = value

@@ -1,6 +1,5 @@
 Imports System.Text.RegularExpressions
 Imports System.Text
-Imports DataBaseTool.CsvOperation
 Imports DataBaseTool.CommonLibClass
 Namespace DataBaseTool.BelvoRo.VB
 Public Class StringTokenizerOfeDocArrangementClass
