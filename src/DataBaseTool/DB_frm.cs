@@ -124,14 +124,14 @@ namespace DatabaseTool
                 dataFile = new DataFile(databaseToCreate.FileGroups["PRIMARY"], "PriValue", fileDBMdf);
                 // Sizes are in KB: 78848 KB is 77 MB for the data file, growing in 1 MB steps. The
                 // log starts at 7168 KB, which is 7 MB, and grows by 10% each time.
-                dataFile.Size = (double)78848;
+                dataFile.Size = 78848;
                 dataFile.GrowthType = FileGrowthType.KB;
-                dataFile.Growth = (double)1024;
+                dataFile.Growth = 1024;
                 databaseToCreate.FileGroups["PRIMARY"].Files.Add(dataFile);
                 logFile = new LogFile(databaseToCreate, "PriValue_log", fileDBLDF);
-                logFile.Size = (double)7168;
+                logFile.Size = 7168;
                 logFile.GrowthType = FileGrowthType.Percent;
-                logFile.Growth = (double)10;
+                logFile.Growth = 10;
                 databaseToCreate.LogFiles.Add(logFile);
                 AddLog("DONE");
 
@@ -207,8 +207,7 @@ namespace DatabaseTool
                     // characters after the prefix parse as a number, the view name starts at index
                     // 7. For example "dbo.010Orders.VIW" (17 chars) gives Substring(7, 6), which
                     // is "Orders". Without a number, "dbo.Orders.VIW" gives Substring(4, 6).
-                    bool successful = Int32.TryParse(SQLTables[i].Substring(4, 3), out result);
-                    if (successful == true)
+                    if (Int32.TryParse(SQLTables[i].Substring(4, 3), out result))
                         startonVIW = 7;
                     AddLog("Create view " + SQLTables[i].Substring(startonVIW, SQLTables[i].Length - 4 - startonVIW));
                     StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\" + SQLTables[i]);
@@ -577,20 +576,20 @@ namespace DatabaseTool
     												if (!server.Databases["SSTDB2"].Tables[SQLTables[i].Substring(4, SQLTables[i].Length - 8)].Columns.Contains(line.Substring(1, indxof - 1)))
     												{
                                                         string tempLine = line;
-                                                        int count, count2;
+                                                        int openBracket, closeBracket;
 			            								// Brackets are stripped one '[' and one ']' per
 			            								// round until either is gone. For example "[Price]
 			            								// [money] NULL" becomes "Price money NULL", which is
 			            								// then appended to ALTER TABLE ... ADD.
 			            								do
 			            								{
-			            						 			 count = tempLine.IndexOf('[');
-				            									if (count != -1)
-				            										tempLine = tempLine.Remove(count, 1);
-			            									count2 = tempLine.IndexOf(']');
-				            									if (count2 != -1)
-				            										tempLine = tempLine.Remove(count2, 1);
-			            									}while (count != -1 && count2 != -1);
+			            						 			 openBracket = tempLine.IndexOf('[');
+				            									if (openBracket != -1)
+				            										tempLine = tempLine.Remove(openBracket, 1);
+			            									closeBracket = tempLine.IndexOf(']');
+				            									if (closeBracket != -1)
+				            										tempLine = tempLine.Remove(closeBracket, 1);
+			            									}while (openBracket != -1 && closeBracket != -1);
     														// The table name is bracketed, with any ']' doubled,
     														// so names with spaces or brackets stay valid
     														// identifiers.
@@ -623,8 +622,7 @@ namespace DatabaseTool
     				{
     						int startonVIW = 4;
     						int result;
-    						bool successful = Int32.TryParse(SQLTables[i].Substring(4, 3), out result);
-    						if (successful == true)
+    						if (Int32.TryParse(SQLTables[i].Substring(4, 3), out result))
     								startonVIW = 7;
     						AddLog("Drop view " + SQLTables[i].Substring(startonVIW, SQLTables[i].Length - 4 - startonVIW));
     						if (server.Databases["SSTDB2"].Views.Contains(SQLTables[i].Substring(startonVIW, SQLTables[i].Length - 4 - startonVIW)))
@@ -642,8 +640,7 @@ namespace DatabaseTool
     				{
     						int startonVIW = 4;
     						int result;
-    						bool successful = Int32.TryParse(SQLTables[i].Substring(4, 3), out result);
-    						if (successful == true)
+    						if (Int32.TryParse(SQLTables[i].Substring(4, 3), out result))
     								startonVIW = 7;
     						AddLog("Create view " + SQLTables[i].Substring(startonVIW, SQLTables[i].Length - 4 - startonVIW));
     						StreamReader sr = new StreamReader(AppDomain.CurrentDomain.BaseDirectory + "sql\\" + SQLTables[i]);
